@@ -14,10 +14,10 @@ Public Class clsCnCUWOPage
 
     Public Sub Push(ByVal ObjUWOWord As clsCnCUWOWord)
         ' Grows the array by one slot per call, copying the existing entries, so Word ends up
-        ' holding WordCount elements.
+        ' holding WordCount elements, each a deep copy of the word pushed.
         ReDim Preserve Word(WordCount)
         Word(WordCount) = New clsCnCUWOWord
-        If WordCount = 0 Then Word(WordCount) = Nothing Else Word(WordCount) = ObjUWOWord.DeepClone
+        Word(WordCount) = ObjUWOWord.DeepClone
         WordCount = WordCount + 1
     End Sub
 
