@@ -33,8 +33,7 @@ Module Main
 
 
     ''' <summary>
-    ''' The text file name is formed by replacing the literal '.PRO', so if this value changes, the
-    ''' text file name would equal the result file name.
+    ''' Extension of the result file; the text file keeps the name NAME.txt whatever this holds.
     ''' </summary>
     Public strPROExt As String = ".PRO"
     ''' <summary>
@@ -62,8 +61,7 @@ Module Main
             strField = Split(strTiffName, "\", -1)
             strPureOutputFile = UCase(strField(UBound(strField)))
             strPureOutputFile = Replace(strPureOutputFile, ".TIF", strPROExt)
-            ' Searches for the literal '.PRO', so this relies on strPROExt keeping that value.
-            strOutPutTextFileName = Replace(strPureOutputFile, ".PRO", ".txt")
+            strOutPutTextFileName = Replace(strPureOutputFile, strPROExt, ".txt")
 
             ' Output paths are formed by plain concatenation, so the folder must end in a
             ' backslash.
