@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-Module Main
+Public Module Main
 
     ' DIB Colours
     Private Const DIB_RGB_COLORS As Int32 = 0
@@ -40,6 +40,23 @@ Module Main
     ''' Filled by OCROneJob1 with six strings per text line.
     ''' </summary>
     Public ArrPRO() As String
+
+    ''' <summary>
+    ''' Opens a job of its own, as GetAngle does, writes every page to NAME.PRO (and NAME.txt), and
+    ''' closes the job.
+    ''' </summary>
+    Public Sub ProcessFile(ByVal strTiffName As String, ByVal strOutPutFilePath As String, ByVal blnOutputTextFile As Boolean)
+        Dim JobNo As Integer
+        Dim aPrjPassId(1) As Integer
+        If TOCRDeclares.TOCRSetErrorMode(-1, 0) <> 0 Then Exit Sub
+        If TOCRDeclares.TOCRInitialise(JobNo, aPrjPassId(0)) <> 0 Then Exit Sub
+        Try
+            strPROExt = ".PRO"
+            ProcessFile(strTiffName, strOutPutFilePath, blnOutputTextFile, 0, 0, JobNo)
+        Finally
+            TOCRDeclares.TOCRShutdown(JobNo)
+        End Try
+    End Sub
 
     Public Sub ProcessFile(ByVal strTiffName As String, ByVal strOutPutFilePath As String, ByVal blnOutputTextFile As Boolean, ByVal intFromPage As Integer, ByVal intToPage As Integer, ByVal JobNo As Integer)
         Try
