@@ -48,7 +48,6 @@ typedef struct {
 } Job;
 
 static Job jobs[MAX_JOBS];
-static int error_mode;
 
 static Job *open_job(int job_no) {
     if (job_no < 0 || job_no >= MAX_JOBS || !jobs[job_no].open) return NULL;
@@ -70,9 +69,10 @@ static char *unix_path(const char *name) {
     return path;
 }
 
+/* The stand-in shows no messages, and no caller reads the mode back: accepted and ignored. */
 int TOCRSetErrorMode(int job_no, int mode) {
     (void)job_no;
-    error_mode = mode;
+    (void)mode;
     return 0;
 }
 
