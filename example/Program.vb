@@ -8,6 +8,7 @@ Module Program
         Dim arrPathParts() As String = Split(strTiff, "\")
         Dim strName As String = UCase(arrPathParts(UBound(arrPathParts)))
         Dim strPRO As String = Replace(strName, ".TIF", ".PRO")
+        Dim strTXT As String = Replace(strName, ".TIF", ".txt")
         ' Path.Combine: under Mono, backslashes are mapped in file names but not in new folders.
         System.IO.Directory.CreateDirectory(System.IO.Path.Combine(strOutDir, "tmeta"))
 
@@ -16,8 +17,8 @@ Module Program
         Console.WriteLine("Orientation of page 1: " & objTro.GetOrientation(strTiff, 1))
         objTro.StartTOCR()
         objTro.TResult(strTiff, strOutDir, True, False)
-        Console.WriteLine("Text (" & Replace(strName, ".TIF", ".txt") & "):")
-        Console.Write(System.IO.File.ReadAllText(strOutDir & "\" & Replace(strName, ".TIF", ".txt")))
+        Console.WriteLine("Text (" & strTXT & "):")
+        Console.Write(System.IO.File.ReadAllText(strOutDir & "\" & strTXT))
         Dim arrLine() As String = objTro.ProcessTOCRFile(strTiff, 1, 1, 100, 50, 0, 0)
         Console.WriteLine("First line of page 1, zone offset 100, 50 (text, confidences, L, T, R, B):")
         For i As Integer = 0 To 5
