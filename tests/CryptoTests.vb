@@ -7,6 +7,9 @@ Public Class CryptoTests
     Public Sub EncryptFileThenDecryptFileGivesTheFileBack()
         Dim strDir As String = NewFolder()
         File.WriteAllText(strDir & "\plain", strContent)
+        ' Both outputs already hold a longer file, which they replace.
+        File.WriteAllText(strDir & "\sealed", strContent & strContent)
+        File.WriteAllText(strDir & "\opened", strContent & strContent)
         BRADEVIA.iQCrypt.EncryptFile(strDir & "\plain", strDir & "\sealed", "secret")
         Assert.DoesNotContain("line 1", File.ReadAllText(strDir & "\sealed"))
         BRADEVIA.iQCrypt.DecryptFile(strDir & "\sealed", strDir & "\opened", "secret")

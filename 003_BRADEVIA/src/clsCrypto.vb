@@ -59,7 +59,7 @@ Public Class iQCrypt
     Public Shared Sub EncryptFile(ByVal inFile As String, ByVal outFile As String, ByVal password As String)
 
         Using fsIn As FileStream = File.OpenRead(inFile)
-            Using fsOut As FileStream = File.OpenWrite(outFile)
+            Using fsOut As FileStream = File.Create(outFile)
                 Dim fileSize As Long = fsIn.Length
                 Dim initMachLen As Integer = CInt(fileSize)
                 Dim bytes As Byte() = New Byte(BUFFER_SIZE - 1) {}
@@ -106,7 +106,7 @@ Public Class iQCrypt
     Public Shared Sub DecryptFile(ByVal inFile As String, ByVal outFile As String, ByVal password As String)
 
         Using fsIn As FileStream = File.OpenRead(inFile)
-            Using fsOut As FileStream = File.OpenWrite(outFile)
+            Using fsOut As FileStream = File.Create(outFile)
                 Dim fileSize As Integer = CInt(fsIn.Length)
                 Dim bytes As Byte() = New Byte(BUFFER_SIZE - 1) {}
                 Dim read As Integer = -1
