@@ -61,10 +61,10 @@ Public Class iQCrypt
         Using fsIn As FileStream = File.OpenRead(inFile)
             Using fsOut As FileStream = File.Create(outFile)
                 Dim fileSize As Long = fsIn.Length
-                Dim initMachLen As Integer = CInt(fileSize)
+                Dim initMachLen As Long = fileSize
                 Dim bytes As Byte() = New Byte(BUFFER_SIZE - 1) {}
                 Dim read As Integer = -1
-                Dim value As Integer = 0
+                Dim value As Long = 0
 
                 Dim rngIV As Byte() = GenerateRandomBytes(16)
                 Dim rngSalt As Byte() = GenerateRandomBytes(16)
@@ -107,11 +107,11 @@ Public Class iQCrypt
 
         Using fsIn As FileStream = File.OpenRead(inFile)
             Using fsOut As FileStream = File.Create(outFile)
-                Dim fileSize As Integer = CInt(fsIn.Length)
+                Dim fileSize As Long = fsIn.Length
                 Dim bytes As Byte() = New Byte(BUFFER_SIZE - 1) {}
                 Dim read As Integer = -1
-                Dim value As Integer = 0
-                Dim totalRead As Integer = 0
+                Dim value As Long = 0
+                Dim totalRead As Long = 0
 
                 Dim iv As Byte() = New Byte(15) {}
                 fsIn.Read(iv, 0, 16)
@@ -142,8 +142,10 @@ Public Class iQCrypt
                     Dim numReads As Long = origRead \ BUFFER_SIZE
                     Dim remainingBytes As Long = origRead Mod BUFFER_SIZE
 
+                    ' ReadBytes fills the count asked for unless the data ends; Read may stop short.
                     For blockNum As Integer = 0 To numReads - 1
-                        read = cs.Read(bytes, 0, bytes.Length)
+                        bytes = br.ReadBytes(BUFFER_SIZE)
+                        read = bytes.Length
                         fsOut.Write(bytes, 0, read)
                         csHash.Write(bytes, 0, read)
                         value += read
@@ -151,7 +153,8 @@ Public Class iQCrypt
                     Next
 
                     If remainingBytes > 0 Then
-                        read = cs.Read(bytes, 0, CInt(remainingBytes))
+                        bytes = br.ReadBytes(CInt(remainingBytes))
+                        read = bytes.Length
                         fsOut.Write(bytes, 0, read)
                         csHash.Write(bytes, 0, read)
                         value += read
@@ -167,11 +170,11 @@ Public Class iQCrypt
                     'get the hash
                     Dim hash As Byte() = hashAlg.Hash
 
-                    Dim storedHash As Byte() = New Byte(CInt(hashAlg.HashSize / 8 - 1)) {}
+                    Dim storedHash As Byte() = br.ReadBytes(CInt(hashAlg.HashSize / 8))
 
-                    read = cs.Read(storedHash, 0, storedHash.Length)
+                    read = storedHash.Length
 
-                    If storedHash.Length <> read OrElse Not (CheckByteArrays(storedHash, hash)) Then
+                    If hash.Length <> read OrElse Not (CheckByteArrays(storedHash, hash)) Then
                         Throw New CryptoHelpException("File Corrupted!")
                     End If
                 End Using
