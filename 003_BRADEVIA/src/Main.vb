@@ -505,15 +505,14 @@ Public Module Main
                                     dcsstream.WriteLine("*")
                                     ' Each list is built as ',a,b,c', so dropping the first
                                     ' character removes the leading comma. A line with no
-                                    ' characters leaves the list empty, and Right then gets length
-                                    ' -1 and throws an ArgumentException.
-                                    pureLStr = Microsoft.VisualBasic.Right(pureLStr, Len(pureLStr) - 1)
+                                    ' characters leaves the list empty, and Mid keeps it empty.
+                                    pureLStr = Mid(pureLStr, 2)
                                     dcsstream.WriteLine(pureLStr)
-                                    pureTStr = Microsoft.VisualBasic.Right(pureTStr, Len(pureTStr) - 1)
+                                    pureTStr = Mid(pureTStr, 2)
                                     dcsstream.WriteLine(pureTStr)
-                                    pureRStr = Microsoft.VisualBasic.Right(pureRStr, Len(pureRStr) - 1)
+                                    pureRStr = Mid(pureRStr, 2)
                                     dcsstream.WriteLine(pureRStr)
-                                    pureBStr = Microsoft.VisualBasic.Right(pureBStr, Len(pureBStr) - 1)
+                                    pureBStr = Mid(pureBStr, 2)
                                     dcsstream.WriteLine(pureBStr)
                                     dcsstream.WriteLine("*")
 
@@ -609,13 +608,13 @@ Public Module Main
                             dcsstream.WriteLine("*")
                             dcsstream.WriteLine("*")
 
-                            pureLStr = Microsoft.VisualBasic.Right(pureLStr, Len(pureLStr) - 1)
+                            pureLStr = Mid(pureLStr, 2)
                             dcsstream.WriteLine(pureLStr)
-                            pureTStr = Microsoft.VisualBasic.Right(pureTStr, Len(pureTStr) - 1)
+                            pureTStr = Mid(pureTStr, 2)
                             dcsstream.WriteLine(pureTStr)
-                            pureRStr = Microsoft.VisualBasic.Right(pureRStr, Len(pureRStr) - 1)
+                            pureRStr = Mid(pureRStr, 2)
                             dcsstream.WriteLine(pureRStr)
-                            pureBStr = Microsoft.VisualBasic.Right(pureBStr, Len(pureBStr) - 1)
+                            pureBStr = Mid(pureBStr, 2)
                             dcsstream.WriteLine(pureBStr)
                             dcsstream.WriteLine("*")
 
@@ -765,28 +764,28 @@ Public Module Main
                                     ArrPRO(intIndex) = pureVStr
 
                                     'LString
-                                    pureLStr = Microsoft.VisualBasic.Right(pureLStr, Len(pureLStr) - 1)
+                                    pureLStr = Mid(pureLStr, 2)
                                     intIndex = intIndex + 1
                                     ReDim Preserve ArrPRO(intIndex)
 
                                     ArrPRO(intIndex) = pureLStr
 
                                     'TString
-                                    pureTStr = Microsoft.VisualBasic.Right(pureTStr, Len(pureTStr) - 1)
+                                    pureTStr = Mid(pureTStr, 2)
                                     intIndex = intIndex + 1
                                     ReDim Preserve ArrPRO(intIndex)
 
                                     ArrPRO(intIndex) = pureTStr
 
                                     'RString
-                                    pureRStr = Microsoft.VisualBasic.Right(pureRStr, Len(pureRStr) - 1)
+                                    pureRStr = Mid(pureRStr, 2)
                                     intIndex = intIndex + 1
                                     ReDim Preserve ArrPRO(intIndex)
 
                                     ArrPRO(intIndex) = pureRStr
 
                                     'Then BString
-                                    pureBStr = Microsoft.VisualBasic.Right(pureBStr, Len(pureBStr) - 1)
+                                    pureBStr = Mid(pureBStr, 2)
                                     intIndex = intIndex + 1
                                     ReDim Preserve ArrPRO(intIndex)
 
@@ -848,25 +847,25 @@ Public Module Main
 
                             ArrPRO(intIndex) = pureVStr
 
-                            pureLStr = Microsoft.VisualBasic.Right(pureLStr, Len(pureLStr) - 1)
+                            pureLStr = Mid(pureLStr, 2)
                             intIndex = intIndex + 1
                             ReDim Preserve ArrPRO(intIndex)
 
                             ArrPRO(intIndex) = pureLStr
 
-                            pureTStr = Microsoft.VisualBasic.Right(pureTStr, Len(pureTStr) - 1)
+                            pureTStr = Mid(pureTStr, 2)
                             intIndex = intIndex + 1
                             ReDim Preserve ArrPRO(intIndex)
 
                             ArrPRO(intIndex) = pureTStr
 
-                            pureRStr = Microsoft.VisualBasic.Right(pureRStr, Len(pureRStr) - 1)
+                            pureRStr = Mid(pureRStr, 2)
                             intIndex = intIndex + 1
                             ReDim Preserve ArrPRO(intIndex)
 
                             ArrPRO(intIndex) = pureRStr
 
-                            pureBStr = Microsoft.VisualBasic.Right(pureBStr, Len(pureBStr) - 1)
+                            pureBStr = Mid(pureBStr, 2)
                             intIndex = intIndex + 1
                             ReDim Preserve ArrPRO(intIndex)
 
