@@ -366,6 +366,8 @@ Public Module Main
     ''' pumping window messages so the UI stays responsive.
     ''' </summary>
     Private Sub OCROneJob(ByVal strInputFileName As String, ByVal intPageNo As Integer, ByVal strOutPutFileName As String, ByVal strOutPutTextFileName As String, ByVal blnOutputTextFile As Boolean, ByVal JobNo As Integer, ByVal Results As TOCRDeclares.TOCRRESULTS, ByVal JobInfo As TOCRDeclares.TOCRJOBINFO)
+        ' Declared outside the Try, so that the Catch can close what is still open.
+        Dim textstream, dcsstream As Scripting.TextStream
         Try
 
             Dim blnFirstPass As Boolean
@@ -383,7 +385,6 @@ Public Module Main
             Dim PageAngle As Integer
 
             Dim SpaceFormat As String
-            Dim textstream, dcsstream As Scripting.TextStream
             Dim rotation As Integer
             Dim percent As Single
             Dim i As Integer
@@ -678,6 +679,8 @@ Public Module Main
             dcsstream = Nothing
             textstream = Nothing
         Catch ex As Exception
+            If dcsstream IsNot Nothing Then dcsstream.Close()
+            If textstream IsNot Nothing Then textstream.Close()
             EventLog.WriteEntry("TOCR-OCROneJob", ex.Message)
             clsErrorLog.WriteErrorEntry("OCROneJob", ex)
             Throw ex
