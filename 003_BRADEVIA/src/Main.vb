@@ -23,7 +23,7 @@ Public Module Main
 
     'Created MemoryFileMapping Functions
     Private Declare Function CreateFileMappingMy Lib "kernel32" Alias "CreateFileMappingA" (ByVal hFile As Int32, ByVal lpFileMappigAttributes As Int32, ByVal flProtect As Int32, ByVal dwMaximumSizeHigh As Int32, ByVal dwMaximumSizeLow As Int32, ByVal lpName As Int32) As IntPtr
-    Private Declare Function MapViewOfFileMy Lib "kernel32" Alias "MapViewOfFile" (ByVal hFileMappingObject As IntPtr, ByVal dwDesiredAccess As Long, ByVal dwFileOffsetHigh As Int32, ByVal dwFileOffsetLow As Int32, ByVal dwNumberOfBytesToMap As Int32) As IntPtr
+    Private Declare Function MapViewOfFileMy Lib "kernel32" Alias "MapViewOfFile" (ByVal hFileMappingObject As IntPtr, ByVal dwDesiredAccess As Int32, ByVal dwFileOffsetHigh As Int32, ByVal dwFileOffsetLow As Int32, ByVal dwNumberOfBytesToMap As Int32) As IntPtr
     Private Declare Function UnmapViewOfFileMy Lib "kernel32" Alias "UnmapViewOfFile" (ByVal lpBaseAddress As IntPtr) As Long
 
     Private Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByVal lpvDest As Int32, ByVal lpvSrc As IntPtr, ByVal cbCopy As Int32)
