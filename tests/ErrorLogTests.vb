@@ -4,7 +4,7 @@ Public Class ErrorLogTests
     ''' TOCRError&lt;day&gt;&lt;month&gt;&lt;year&gt;.log in the application folder.
     ''' </summary>
     Friend Shared Function LogFile() As String
-        Return Path.Combine(System.Windows.Forms.Application.StartupPath, "TOCRError" & Date.Today.Day & Date.Today.Month & Date.Today.Year & ".log")
+        Return Path.Combine(System.Windows.Forms.Application.StartupPath, "TOCRError" & Date.Today.ToString("ddMMyyyy") & ".log")
     End Function
 
     <Fact>

@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Public Class clsErrorLog
     'Private vars
     Public Shared oWriter As StreamWriter
-    Public Shared strErrorLogFileName As String = Date.Today.Day() & Date.Today.Month() & Date.Today.Year()
+    Public Shared strErrorLogFileName As String = Date.Today.ToString("ddMMyyyy")
 
     Public Shared Sub WriteErrorEntry(ByVal FunctionName As String, ByVal exError As Exception)
 
@@ -14,7 +14,7 @@ Public Class clsErrorLog
 
             'Get the current application path (i.e.: the .exe)
             strAppPath = Application.StartupPath & "\"
-            strErrorLogFileName = Date.Today.Day() & Date.Today.Month() & Date.Today.Year()
+            strErrorLogFileName = Date.Today.ToString("ddMMyyyy")
             If File.Exists(strAppPath & "TOCRError" & Date.Today.AddDays(-1) & ".log") Then
                 'do nothing 
             End If
