@@ -123,11 +123,20 @@ Public Class OcrTests
 
     <Fact>
     Public Sub GetOrientationGivesTheQuarterTurnsOfAPage()
-        Dim strTiff As String = NewFolder() & "\pages.tif"
+        Dim strDir As String = NewFolder()
+        Dim strTiff As String = strDir & "\pages.tif"
         Assert.Equal(0, New BRADEVIA.clsTro().GetOrientation(strTiff, 1))
         Assert.Contains(New BRADEVIA.clsTro().GetOrientation(strTiff, 2), {90, 270})
         Assert.Equal(0, New TMeta.clsTro().GetOrientation(strTiff, 1))
         Assert.Contains(New TMeta.clsTro().GetOrientation(strTiff, 2), {90, 270})
+
+        ' GetOrientation closes only its own job: a session opened before it still works.
+        Dim objTro As New BRADEVIA.clsTro
+        objTro.StartTOCR()
+        objTro.GetOrientation(strTiff, 1)
+        objTro.TResult(strTiff, strDir, True, False, 1, 1)
+        objTro.StopTOCR()
+        Assert.Contains("quick brown fox", File.ReadAllText(strDir & "\PAGES.txt"))
     End Sub
 
     <Fact>

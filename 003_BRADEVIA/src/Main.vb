@@ -1269,7 +1269,7 @@ Public Module Main
 
             GetAngle = OCROneJob2(strInputFileName, JobNo, jobinfo)
 
-            TOCRDeclares.TOCRShutdown(-1)
+            TOCRDeclares.TOCRShutdown(JobNo)
 
         Catch ex As Exception
             EventLog.WriteEntry("TOCR-GetAngle", ex.Message)
