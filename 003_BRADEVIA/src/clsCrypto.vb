@@ -108,7 +108,7 @@ Public Class iQCrypt
         Using fsIn As FileStream = File.OpenRead(inFile)
             Using fsOut As FileStream = File.Create(outFile)
                 Dim fileSize As Long = fsIn.Length
-                Dim bytes As Byte() = New Byte(BUFFER_SIZE - 1) {}
+                Dim bytes As Byte()
                 Dim read As Integer = -1
                 Dim value As Long = 0
                 Dim totalRead As Long = 0
