@@ -373,8 +373,8 @@ Public Module Main
             Dim blnFirstPass As Boolean
             Dim blnSpace As Boolean
             Dim instancechar As Char
-            Dim oldspacemilli As Double
-            Dim spacemilli As Double
+            Dim charwidthsum As Double
+            Dim avgcharwidth As Double
             Dim WidthRatio As Integer
             Dim HeightRatio As Integer
             Dim OrgSpace As Integer
@@ -388,8 +388,8 @@ Public Module Main
             Dim rotation As Integer
             Dim percent As Single
             Dim i As Integer
-            Dim previous_col As Integer
-            Dim previous_row As Integer
+            Dim previous_width As Integer
+            Dim previous_left As Integer
             Dim JobStatus As Integer
             Dim rc As Long
             Dim pureVStr As String
@@ -481,7 +481,7 @@ Public Module Main
                                     dcsstream.WriteLine("*")
                                     dcsstream.WriteLine("*")
                                     dcsstream.WriteLine("*")
-                                    oldspacemilli = 0
+                                    charwidthsum = 0
                                 End If
 
                                 'Count instancechar
@@ -524,33 +524,31 @@ Public Module Main
                                     pureTStr = ""
                                     pureRStr = ""
                                     pureBStr = ""
-                                    oldspacemilli = 0
+                                    charwidthsum = 0
                                 Else
                                     If blnSpace = True Then
                                         blnSpace = False
                                         OrgSpace = Results.Item(i).XDim
                                         SpacePos = Results.Item(i).XPos
                                         ' This gap decides whether a second space is added.
-                                        ' previous_row holds the X and previous_col the width of
-                                        ' the last non-space character. Example: previous X 100,
-                                        ' width 20, this character at X 150 gives 150 - 100 + 20 =
-                                        ' 70.
-                                        SpaceGap = (SpacePos - previous_row) + previous_col
+                                        ' Example: the last non-space character at X 100, width
+                                        ' 20, this character at X 150 gives 150 - 100 + 20 = 70.
+                                        SpaceGap = (SpacePos - previous_left) + previous_width
 
                                         ' Average width of the non-space characters so far on this
                                         ' line. Example: widths summing to 200 over 10 letters
                                         ' give 20. The reported space is already in pureAStr, so
                                         ' Replace strips it from the count.
-                                        spacemilli = (oldspacemilli) / Len(Replace(pureAStr, " ", ""))
+                                        avgcharwidth = charwidthsum / Len(Replace(pureAStr, " ", ""))
                                         ' Format returns a string, so assigning it back rounds to
                                         ' one decimal, e.g. 20.46 becomes 20.5.
-                                        spacemilli = Format(spacemilli, "00.0")
+                                        avgcharwidth = Format(avgcharwidth, "00.0")
 
                                         ' The threshold is four average widths. With 20.5 it is
                                         ' Int(82) = 82, so a gap of 70 adds nothing. When the gap
                                         ' is larger, a second space is added with confidence 0 and
                                         ' a 0,0,0,0 box, on top of the space the engine reported.
-                                        If (Int(spacemilli * 4) < SpaceGap) Then
+                                        If (Int(avgcharwidth * 4) < SpaceGap) Then
                                             pureAStr = pureAStr & " "
                                             pureVStr = pureVStr & "0"
 
@@ -590,9 +588,9 @@ Public Module Main
                                     If instancechar = " " Then
                                         blnSpace = True
                                     Else
-                                        previous_col = Results.Item(i).XDim
-                                        previous_row = Results.Item(i).XPos
-                                        oldspacemilli = oldspacemilli + Results.Item(i).XDim
+                                        previous_width = Results.Item(i).XDim
+                                        previous_left = Results.Item(i).XPos
+                                        charwidthsum = charwidthsum + Results.Item(i).XDim
                                     End If
                                 End If
 
