@@ -169,12 +169,12 @@ Public Module Main
             Dim retcode As Integer
             Dim jobstatus As Integer
             Dim percent As Single
-            Dim perc As Integer
+            Dim rotation As Integer
 
             retcode = TOCRDeclares.TOCRDoJob(JobNo, JobInfo)
             If retcode = 0 Then
                 Do ' Loop until the job is finished or an error occurs
-                    retcode = TOCRDeclares.TOCRGetJobStatusEx(JobNo, jobstatus, percent, perc)
+                    retcode = TOCRDeclares.TOCRGetJobStatusEx(JobNo, jobstatus, percent, rotation)
                     ' You can yield here if you want
                     Application.DoEvents()
                     Sleep(100)
