@@ -489,7 +489,6 @@ Public Module Main
 
                                 If instancechar = vbCr Then
                                     SpaceFormat = SpaceFormat & vbCrLf
-                                    pureAStr = pureAStr
 
                                     'Print textstream
                                     If blnOutputTextFile = True Then
@@ -748,7 +747,6 @@ Public Module Main
 
                                 If instancechar = vbCr Then
                                     strText = strText & vbCrLf
-                                    pureAStr = pureAStr
                                     'Append the data to the PRO array
                                     'start with A String
                                     intIndex = intIndex + 1
