@@ -977,7 +977,7 @@ Public Module Main
                 ' 40 bytes: nine Int32 and two Int16 fields.
                 .biSize = Marshal.SizeOf(BMIH)
                 .biClrImportant = 0
-                .biCompression = 0
+                .biCompression = BI_RGB
                 .biSizeImage = bmSize
                 ' Converts dots per inch to pixels per metre: 300 dpi gives 11811.
                 .biXPelsPerMeter = (BMPWork.HorizontalResolution * 100! / 2.54)
@@ -1134,7 +1134,7 @@ Public Module Main
                 .biPlanes = 1
                 .biSize = Marshal.SizeOf(BMIH)
                 .biClrImportant = 0
-                .biCompression = 0
+                .biCompression = BI_RGB
                 .biSizeImage = bmSize
                 .biXPelsPerMeter = (BMPWork.HorizontalResolution * 100! / 2.54)
                 .biYPelsPerMeter = (BMPWork.VerticalResolution * 100! / 2.54)
