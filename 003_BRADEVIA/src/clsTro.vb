@@ -121,11 +121,11 @@ Public Class clsTro
             Array.Clear(ArrPRO, 0, ArrPRO.Length)
             ArrPRO = Nothing
 
-            Dim q As New TOCRRESULTS()
+            Dim results As New TOCRRESULTS()
             For i = intFromPage - 1 To pgcount - 1
                 TInfo.PageNo = i
                 t = 0
-                OCROneJob1(strTiffName, i, _JOBNO, q, TInfo, X1, Y1)
+                OCROneJob1(strTiffName, i, _JOBNO, results, TInfo, X1, Y1)
 
             Next
         Catch ex As Exception
