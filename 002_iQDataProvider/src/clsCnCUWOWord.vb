@@ -19,9 +19,7 @@ Public Class clsCnCUWOWord : Implements ICloneable
 
     Public Function DeepClone() As Object
         '  All fields are values or immutable strings, so a memberwise copy is a full copy
-        Dim c As Object = MemberwiseClone()
-
-        Return c
+        Return MemberwiseClone()
     End Function
 
     Public Sub clear()

@@ -64,9 +64,7 @@ Public Class clsCnCWord : Implements ICloneable
 
     Public Function DeepClone()
         'All fields are value types or immutable strings, so a memberwise copy is a full deep copy.
-        Dim obj = Me.MemberwiseClone()
-
-        Return obj
+        Return Me.MemberwiseClone()
     End Function
 
 End Class
