@@ -16,7 +16,6 @@ Public Class clsCnCUWOPage
         ' Grows the array by one slot per call, copying the existing entries, so Word ends up
         ' holding WordCount elements, each a deep copy of the word pushed.
         ReDim Preserve Word(WordCount)
-        Word(WordCount) = New clsCnCUWOWord
         Word(WordCount) = ObjUWOWord.DeepClone
         WordCount = WordCount + 1
     End Sub
